@@ -39,7 +39,7 @@ Public Class ColdTurkey
     Private schedule As List(Of String())
     Private advanced As String()
     Private settings As String()
-    Private dashboardStats(,) As String
+    Private dashboardStats(6, 1) As String
 
     Private timeNowExact As DateTime
     Private timeNow As DateTime
@@ -47,6 +47,17 @@ Public Class ColdTurkey
     Private Sub ColdTurkey_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         RemoveHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf SystemEvents_PowerModeChanged
 
+    End Sub
+
+    Private Sub SystemEvents_PowerModeChanged(ByVal sender As Object, ByVal e As PowerModeChangedEventArgs)
+        If e.Mode = PowerModes.Resume Then
+            timeWatchdog_Elapsed(sender, Nothing)
+        End If
+    End Sub
+
+    Private Sub timeWatchdog_Elapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs) Handles timeWatchdog.Elapsed
+        timeNowExact = getTime()
+        timeNow = timeNowExact.AddTicks(-(timeNowExact.Ticks Mod TimeSpan.TicksPerSecond))
     End Sub
 
     Private Sub ColdTurkey_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
@@ -60,6 +71,7 @@ Public Class ColdTurkey
 
     Private Sub ColdTurkey_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AddHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf SystemEvents_PowerModeChanged
+        timeWatchdog_Elapsed(Me, Nothing)
 
         Visible = False
         tray.Visible = False
@@ -171,6 +183,10 @@ Public Class ColdTurkey
         dataDayOne = dataDayTwo & timeNow.AddDays(-1).Day.ToString() & " " & timeNow.AddDays(-1).Month.ToString() & " " & timeNow.AddDays(-1).Year.ToString() & ",0@"
         dayfinal = dataDayOne & timeNow.Day.ToString() & " " & timeNow.Month.ToString() & " " & timeNow.Year.ToString() & ",0"
         IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory & "\web\stats.pol", dayfinal)
+        For statIndex As Integer = 0 To 6
+            dashboardStats(statIndex, 0) = timeNow.AddDays(statIndex - 6).ToString("d M yyyy")
+            dashboardStats(statIndex, 1) = "0"
+        Next
 
     End Sub
 
