@@ -58,7 +58,9 @@ Namespace Global.Mono.WebKit
                 End If
                 Return New ReturnMessage(method.Invoke(target, methodCall.Args), Nothing, 0, methodCall.LogicalCallContext, methodCall)
             Catch ex As TargetInvocationException
-                Return New ReturnMessage(ex.InnerException, methodCall)
+                'the call returns through remoting, which carries only serializable exceptions
+                Dim inner As Exception = ex.InnerException
+                Return New ReturnMessage(If(inner.GetType().IsSerializable, inner, New InvalidOperationException(inner.Message)), methodCall)
             Catch ex As NotSupportedException
                 Return New ReturnMessage(ex, methodCall)
             End Try
