@@ -71,7 +71,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub ClosingHidesTheWindowInTheTrayAndOpenShowsItAgain()
+    Public Sub ClosingHidesTheWindowInTheTrayOpenShowsItAgainAndAboutShowsABox()
         Dim form As ColdTurkey = Start()
         form.Close()
         Assert.False(form.Visible)
@@ -79,6 +79,16 @@ Public Class ServiceTests
         form.trayOpen.PerformClick()
         Assert.True(form.Visible)
         Assert.False(form.tray.Visible)
+
+        Dim box As Form = Nothing
+        Dim closer As New Timer With {.Interval = 200, .Enabled = True}
+        AddHandler closer.Tick, Sub()
+                                    box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(open) open IsNot form)
+                                    If box IsNot Nothing Then box.Close()
+                                End Sub
+        form.trayAbout.PerformClick()
+        closer.Dispose()
+        Assert.NotNull(box)
     End Sub
 
     <Fact>

@@ -52,17 +52,15 @@ Namespace Global.Mono.WebKit
                 Return New ConstructionReturn()
             End If
             Dim method As MethodInfo = target.GetType().GetMethod(methodCall.MethodName, CType(methodCall.MethodSignature, Type()))
+            If method Is Nothing Then
+                Return New ReturnMessage(New NotSupportedException(face.Name & "." & methodCall.MethodName), methodCall)
+            End If
             Try
-                If method Is Nothing Then
-                    Throw New NotSupportedException(face.Name & "." & methodCall.MethodName)
-                End If
                 Return New ReturnMessage(method.Invoke(target, methodCall.Args), Nothing, 0, methodCall.LogicalCallContext, methodCall)
             Catch ex As TargetInvocationException
                 'the call returns through remoting, which carries only serializable exceptions
                 Dim inner As Exception = ex.InnerException
                 Return New ReturnMessage(If(inner.GetType().IsSerializable, inner, New InvalidOperationException(inner.Message)), methodCall)
-            Catch ex As NotSupportedException
-                Return New ReturnMessage(ex, methodCall)
             End Try
         End Function
 
@@ -97,7 +95,7 @@ Namespace Global.Mono.WebKit
     Public Class Engine
         Private control As System.Windows.Forms.WebBrowser
         Friend ReadOnly scripting As New JsScriptingService()
-        Private page As Object
+        Private page As IDocument
 
         Public Event LoadStarted As LoadStartedEventHandler
         Public Event LoadCommited As LoadCommitedEventHandler
@@ -140,13 +138,13 @@ Namespace Global.Mono.WebKit
             RaiseEvent LoadCommited(Me, New LoadCommitedEventArgs(address))
             Dim html As String = System.IO.File.ReadAllText(New Uri(address).LocalPath)
             Dim context As IBrowsingContext = BrowsingContext.[New](Configuration.Default.With(scripting))
-            page = Proxy(New Document(Me, context.OpenAsync(Function(response) response.Content(html).Address(address)).Result), GetType(IDocument))
+            page = CType(Proxy(New Document(Me, context.OpenAsync(Function(response) response.Content(html).Address(address)).Result), GetType(IDocument)), IDocument)
             RaiseEvent LoadFinished(Me, New LoadFinishedEventArgs(address))
         End Sub
 
         Public ReadOnly Property Document As IDocument
             Get
-                Return CType(page, IDocument)
+                Return page
             End Get
         End Property
 
@@ -213,12 +211,6 @@ Namespace Global.Mono.WebKit
             engine.SetExternal(page)
             Return Convert.ToString(engine.scripting.EvaluateScript(page, script, "text/javascript", page.Url))
         End Function
-
-        Public ReadOnly Property Url As String
-            Get
-                Return page.Url
-            End Get
-        End Property
     End Class
 
     Public Class Element
