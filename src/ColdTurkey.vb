@@ -62,10 +62,12 @@ Public Class ColdTurkey
 
     Private Sub ColdTurkey_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
-        Visible = False
-        ShowInTaskbar = False
-        tray.Visible = True
-        e.Cancel = True
+        If e.CloseReason = CloseReason.UserClosing Then
+            Visible = False
+            ShowInTaskbar = False
+            tray.Visible = True
+            e.Cancel = True
+        End If
 
     End Sub
 

@@ -89,6 +89,12 @@ Public Class ServiceTests
         form.trayAbout.PerformClick()
         closer.Dispose()
         Assert.NotNull(box)
+
+        'a close that the user did not ask for, as at logoff or shutdown, is not cancelled
+        Dim exiting As New ComponentModel.CancelEventArgs()
+        Application.Exit(exiting)
+        Assert.False(exiting.Cancel)
+        Assert.True(form.IsDisposed)
     End Sub
 
     <Fact>
