@@ -852,14 +852,15 @@ Public Class ColdTurkey
                 Dim addresses() As System.Net.IPAddress = System.Net.Dns.GetHostEntry("pool.ntp.org").AddressList
                 Dim ipEndPoint As New System.Net.IPEndPoint(addresses(0), 123)
 
-                Dim socket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                Using socket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
-                socket.ReceiveTimeout = 2000
+                    socket.ReceiveTimeout = 2000
 
-                socket.Connect(ipEndPoint)
-                socket.Send(ntpData)
-                socket.Receive(ntpData)
-                socket.Close()
+                    socket.Connect(ipEndPoint)
+                    socket.Send(ntpData)
+                    socket.Receive(ntpData)
+                    socket.Close()
+                End Using
 
                 Dim intPart As ULong = CType(ntpData(40), ULong) << &H18 Or CType(ntpData(41), ULong) << &H10 Or CType(ntpData(42), ULong) << &H8 Or CType(ntpData(43), ULong)
                 Dim fractPart As ULong = CType(ntpData(44), ULong) << &H18 Or CType(ntpData(45), ULong) << &H10 Or CType(ntpData(46), ULong) << &H8 Or CType(ntpData(47), ULong)
