@@ -894,12 +894,12 @@ Public Class ColdTurkey
 
                         If Not StrComp(Timer(0), "null") = 0 And Not StrComp(Timer(4), "null") = 0 Then
 
-                            Dim timeStartCurrent As String() = Tools.Split(Timer(0), New String() {"@"})
-                            Dim timeEndCurrent As String() = Tools.Split(Timer(4), New String() {"@"})
-                            Dim timeStart As New DateTime(Integer.Parse(timeStartCurrent(0)), Integer.Parse(timeStartCurrent(1)), Integer.Parse(timeStartCurrent(2)), Integer.Parse(timeStartCurrent(3)), Integer.Parse(timeStartCurrent(4)), 0, 0)
+                            Dim timeEndCurrent As String() = Tools.Split(Timer(0), New String() {"@"})
+                            Dim timeStartCurrent As String() = Tools.Split(Timer(4), New String() {"@"})
                             Dim timeEnd As New DateTime(Integer.Parse(timeEndCurrent(0)), Integer.Parse(timeEndCurrent(1)), Integer.Parse(timeEndCurrent(2)), Integer.Parse(timeEndCurrent(3)), Integer.Parse(timeEndCurrent(4)), 0, 0)
+                            Dim timeStart As New DateTime(Integer.Parse(timeStartCurrent(0)), Integer.Parse(timeStartCurrent(1)), Integer.Parse(timeStartCurrent(2)), Integer.Parse(timeStartCurrent(3)), Integer.Parse(timeStartCurrent(4)), 0, 0)
 
-                            If timeNow < timeStart Then
+                            If timeNow < timeEnd Then
 
                                 If Not StrComp(Timer(1), "null") = 0 Then
                                     Select Case Timer(1)
@@ -909,7 +909,7 @@ Public Class ColdTurkey
                                                 Dim workTime As Integer = Integer.Parse(advanced(0))
                                                 Dim breakTime As Integer = Integer.Parse(advanced(1))
                                                 Dim totalTime As Integer = workTime + breakTime
-                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeEnd, timeNow))
+                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeStart, timeNow))
                                                 Dim moduloResult As Double = Math.Floor((minutesDifference Mod totalTime) / totalTime * 100)
                                                 If moduloResult = Math.Floor(workTime / totalTime * 100) And StrComp(settings(5), "true") = 0 Then
                                                     alertBreak(lists(count)(0))
@@ -922,7 +922,7 @@ Public Class ColdTurkey
                                                 Dim workTime As Integer = Integer.Parse(advanced(2))
                                                 Dim breakTime As Integer = Integer.Parse(advanced(3))
                                                 Dim totalTime As Integer = workTime + breakTime
-                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeEnd, timeNow))
+                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeStart, timeNow))
                                                 Dim moduloResult As Double = Math.Floor((minutesDifference Mod totalTime) / totalTime * 100)
                                                 If moduloResult = Math.Floor(workTime / totalTime * 100) And StrComp(settings(5), "true") = 0 Then
                                                     alertBreak(lists(count)(0))
@@ -935,7 +935,7 @@ Public Class ColdTurkey
                                                 Dim workTime As Integer = Integer.Parse(advanced(4))
                                                 Dim breakTime As Integer = Integer.Parse(advanced(5))
                                                 Dim totalTime As Integer = workTime + breakTime
-                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeEnd, timeNow))
+                                                Dim minutesDifference As Integer = Convert.ToInt32(DateDiff(DateInterval.Minute, timeStart, timeNow))
                                                 Dim moduloResult As Double = Math.Floor((minutesDifference Mod totalTime) / totalTime * 100)
                                                 If moduloResult = Math.Floor(workTime / totalTime * 100) And StrComp(settings(5), "true") = 0 Then
                                                     alertBreak(lists(count)(0))
