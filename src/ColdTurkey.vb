@@ -95,30 +95,28 @@ Public Class ColdTurkey
         End Try
 
         Try
-            Dim updateNeeded As New Boolean
-            Dim notifyUpdate As New Boolean
-            updateNeeded = False
-            notifyUpdate = False
+            Dim migrationDone As Boolean = False
+            Dim migrationNotified As Boolean = False
             Dim tries As Integer = 0
-            While Not updateNeeded And tries < 10
+            While Not migrationDone And tries < 10
                 Dim retry As Boolean = False
                 tries += 1
                 If IO.File.Exists("C:\ProgramData\Cold Turkey\ct.old.v1") Then
-                    If Not notifyUpdate Then
-                        notifyUpdate = True
+                    If Not migrationNotified Then
+                        migrationNotified = True
                         MsgBox("Please wait while Cold Turkey migrates your settings to the new version...")
                     End If
                     retry = True
                 End If
                 If IO.File.Exists("C:\Windows\Temp\ct.old.v2") Then
-                    If Not notifyUpdate Then
-                        notifyUpdate = True
+                    If Not migrationNotified Then
+                        migrationNotified = True
                         MsgBox("Please wait while Cold Turkey migrates your settings to the new version...")
                     End If
                     retry = True
                 End If
                 If retry = False Then
-                    updateNeeded = True
+                    migrationDone = True
                 Else
                     Thread.Sleep(500)
                 End If
