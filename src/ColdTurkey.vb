@@ -133,10 +133,6 @@ Public Class ColdTurkey
         End If
 
         'load stats file
-        Dim dashboardString As String = ""
-
-
-        Dim numDays As Integer = 0
         If System.IO.File.Exists(Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly.Location) & "\web\stats.pol") Then
 
 
