@@ -200,12 +200,10 @@ Public Class ColdTurkey
                 End Using
 
 
-                Dim mainList As New List(Of String)
-                mainList = Tools.Split(configString, New String() {"@@@@@"}).ToList
+                Dim mainList As List(Of String) = Tools.Split(configString, New String() {"@@@@@"}).ToList
 
                 lists = New List(Of String())
-                Dim listsList As New List(Of String)
-                listsList = Tools.Split(mainList(0), New String() {"@@@@"}).ToList
+                Dim listsList As List(Of String) = Tools.Split(mainList(0), New String() {"@@@@"}).ToList
 
                 If listsList.Count > 0 And Not StrComp(listsList.FirstOrDefault, "null") = 0 Then
                     For Each item As String In listsList
@@ -215,8 +213,7 @@ Public Class ColdTurkey
 
 
                 timers = New List(Of String())
-                Dim timersList As New List(Of String)
-                timersList = Tools.Split(mainList(1), New String() {"@@@@"}).ToList
+                Dim timersList As List(Of String) = Tools.Split(mainList(1), New String() {"@@@@"}).ToList
 
                 If timersList.Count > 0 And Not StrComp(timersList.FirstOrDefault, "null") = 0 Then
                     For Each item As String In timersList
@@ -225,8 +222,7 @@ Public Class ColdTurkey
                 End If
 
                 schedule = New List(Of String())
-                Dim scheduleList As New List(Of String)
-                scheduleList = Tools.Split(mainList(2), New String() {"@@@@"}).ToList
+                Dim scheduleList As List(Of String) = Tools.Split(mainList(2), New String() {"@@@@"}).ToList
 
                 If scheduleList.Count > 0 And Not StrComp(scheduleList.FirstOrDefault, "null") = 0 Then
                     For Each item As String In scheduleList
@@ -435,8 +431,7 @@ Public Class ColdTurkey
 
         Select Case index
             Case 0  'lists
-                Dim mainList As New List(Of String)
-                mainList = Tools.Split(webVariables, New String() {"@@@@"}).ToList
+                Dim mainList As List(Of String) = Tools.Split(webVariables, New String() {"@@@@"}).ToList
 
 
                 lists = New List(Of String())
@@ -449,8 +444,7 @@ Public Class ColdTurkey
                 web.Document.InvokeScript("updateLists")
             Case 1
                 'timers
-                Dim mainList As New List(Of String)
-                mainList = Tools.Split(webVariables, New String() {"@@@@"}).ToList
+                Dim mainList As List(Of String) = Tools.Split(webVariables, New String() {"@@@@"}).ToList
 
 
                 timers = New List(Of String())
@@ -465,8 +459,7 @@ Public Class ColdTurkey
                 web.Document.InvokeScript("updateAdvanced")
             Case 2
                 'schedule
-                Dim mainList As New List(Of String)
-                mainList = Tools.Split(webVariables, New String() {"@@@@"}).ToList
+                Dim mainList As List(Of String) = Tools.Split(webVariables, New String() {"@@@@"}).ToList
                 schedule = New List(Of String())
 
                 If mainList.Count > 0 And Not StrComp(mainList.FirstOrDefault, "null") = 0 Then
