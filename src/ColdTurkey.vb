@@ -547,7 +547,7 @@ Public Class ColdTurkey
 
 #Region "Systray Form Window"
 
-    Private Sub sysTray_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tray.MouseClick
+    Private Sub tray_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tray.MouseClick
         If e.Button = Windows.Forms.MouseButtons.Right Then
             trayMenu.Enabled = True
         ElseIf e.Button = Windows.Forms.MouseButtons.Left Then
