@@ -37,12 +37,12 @@ Namespace Global.Mono.WebKit
         Implements IRemotingTypeInfo
 
         Private ReadOnly target As Object
-        Private ReadOnly face As Type
+        Private ReadOnly interfaceType As Type
 
-        Public Sub New(target As Object, face As Type)
+        Public Sub New(target As Object, interfaceType As Type)
             MyBase.New(GetType(WebBrowser))
             Me.target = target
-            Me.face = face
+            Me.interfaceType = interfaceType
         End Sub
 
         Public Overrides Function Invoke(msg As IMessage) As IMessage
@@ -53,7 +53,7 @@ Namespace Global.Mono.WebKit
             End If
             Dim method As MethodInfo = target.GetType().GetMethod(methodCall.MethodName, CType(methodCall.MethodSignature, Type()))
             If method Is Nothing Then
-                Return New ReturnMessage(New NotSupportedException(face.Name & "." & methodCall.MethodName), methodCall)
+                Return New ReturnMessage(New NotSupportedException(interfaceType.Name & "." & methodCall.MethodName), methodCall)
             End If
             Try
                 Return New ReturnMessage(method.Invoke(target, methodCall.Args), Nothing, 0, methodCall.LogicalCallContext, methodCall)
@@ -80,12 +80,12 @@ Namespace Global.Mono.WebKit
         End Class
 
         Public Function CanCastTo(fromType As Type, o As Object) As Boolean Implements IRemotingTypeInfo.CanCastTo
-            Return fromType.IsAssignableFrom(face)
+            Return fromType.IsAssignableFrom(interfaceType)
         End Function
 
         Public Property TypeName As String Implements IRemotingTypeInfo.TypeName
             Get
-                Return face.FullName
+                Return interfaceType.FullName
             End Get
             Set(value As String)
             End Set
@@ -112,8 +112,8 @@ Namespace Global.Mono.WebKit
         Public Sub add_CreateNewWindow(value As CreateNewWindowEventHandler)
         End Sub
 
-        Friend Shared Function Proxy(target As Object, face As Type) As Object
-            Return New EngineProxy(target, face).GetTransparentProxy()
+        Friend Shared Function Proxy(target As Object, interfaceType As Type) As Object
+            Return New EngineProxy(target, interfaceType).GetTransparentProxy()
         End Function
 
         Public Function Load(handle As IntPtr, width As Integer, height As Integer) As Boolean
