@@ -1,6 +1,6 @@
 Imports System.Globalization
 
-'The jobs done on the page, each through the form as the program joins them.
+'What the user does on the page, each through the form as the program joins them.
 Public Class PageTests
     Inherits FormTest
 

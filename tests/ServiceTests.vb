@@ -1,4 +1,4 @@
-'The jobs that the form's timers and the blocking service's files drive.
+'What the form's timers and the blocking service's files drive.
 Public Class ServiceTests
     Inherits FormTest
 
